@@ -164,7 +164,9 @@ Public Module Main
                               If filename = "-" Then
                                     readAndSimulate([In])
                               Else
-                                    readAndSimulate(New StreamReader(filename))
+                                    Using rdr As New StreamReader(filename)
+                                          readAndSimulate(rdr)
+                                    End Using
                               End If
                         Next
                   End If
@@ -174,8 +176,7 @@ Public Module Main
       End Sub
 
       ''' <summary>
-      ''' These counts are module-level and readAndSimulate never resets them, so they carry over
-      ''' from one input file to the next.
+      ''' These counts are module-level; readAndSimulate resets them for each input file.
       ''' </summary>
       Private nrGenerations, nrCompletions As Integer
       Private Sub incrGeneration()
@@ -243,6 +244,8 @@ Public Module Main
             End Try
             ' The import may yield Nothing. That input is then skipped without a message.
             If net Is Nothing Then Return
+            nrGenerations = 0
+            nrCompletions = 0
             game = New PNMLGame(net, New PNMLTimedTaskProcessor(net.GameState.TransitionMarking))
             game.ConsumptionIsFifo = Not nonFifo
             ' The progress indicators below read the counts that these reporters maintain.

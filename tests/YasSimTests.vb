@@ -94,6 +94,8 @@ Public Class YasSimTests
       <Fact>
       Public Sub SimulatesEachFile()
             Assert.Equal(3, run("office.pnml /t=23 -", sharedRole)(0).Split("<yassim>").Length)
+            Dim reports As String() = run("/c=2 office.pnml office.pnml")(0).Split("<yassim>")
+            Assert.Equal(reports(1), reports(2))
       End Sub
 
       <Fact>
