@@ -54,7 +54,7 @@ Public Module Main
                               ' option. Parsing follows the current culture.
                               value = Convert.ToDouble(svalue)
                               Return True
-                        Catch error1 As Exception
+                        Catch ex As Exception
                         End Try
                   End If
             End Function
@@ -65,7 +65,7 @@ Public Module Main
                         Try
                               value = Convert.ToInt32(svalue)
                               Return True
-                        Catch error1 As Exception
+                        Catch ex As Exception
                         End Try
                   End If
             End Function
@@ -170,8 +170,8 @@ Public Module Main
                               End If
                         Next
                   End If
-            Catch error1 As Exception
-                  [Error].WriteLine("Fatal error: " + error1.Message)
+            Catch ex As Exception
+                  [Error].WriteLine("Fatal error: " + ex.Message)
             End Try
       End Sub
 
@@ -238,8 +238,8 @@ Public Module Main
                   ' fetched.
                   reader.XmlResolver = Nothing
                   net = PNMLIO.PNMLIO.Import(reader, Nothing)
-            Catch error1 As Exception
-                  [Error].WriteLine("Problems reading the input: " + error1.Message)
+            Catch ex As Exception
+                  [Error].WriteLine("Problems reading the input: " + ex.Message)
                   Return
             End Try
             ' The import may yield Nothing. That input is then skipped without a message.
@@ -271,10 +271,10 @@ Public Module Main
                   End If
                   game.InitializeRun()
                   sim.Run()
-            Catch error1 As Exception
+            Catch ex As Exception
                   ' A failed run still falls through to reporting, so the output covers whatever
                   ' was simulated before the exception.
-                  [Error].WriteLine("Problems running: " + error1.ToString())
+                  [Error].WriteLine("Problems running: " + ex.ToString())
             End Try
 
             ' The filters always apply in this fixed order, whatever order the options had on the
